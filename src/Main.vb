@@ -397,7 +397,7 @@ Public Class Main
         ' Both lists are lowercased so they match against LCase(dra.Name) regardless of case. An
         ' entry that itself contains "<&#" is split into separate words by the Split below.
         result_string = LCase(REQUIRED_STRING)
-        ignored_string = LCase(IGNORED_STRING)
+        ignored_string = LCase(Me.IGNORED_STRING)
         ' Filtering only turns on when the joined list is longer than one character. A list
         ' holding a single one-character entry is therefore not applied.
         If Len(result_string) > 1 Then ALLOW = True
@@ -570,7 +570,7 @@ endz:
         If chkOpen.Checked = True Then
             ' This opens the folder holding the exported file by removing the file name from the
             ' path.
-            Process.Start(ReplaceAnyCase(F, Filename_Only(F), ""))
+            Call OpenURL(ReplaceAnyCase(F, Filename_Only(F), ""))
         End If
 
 nothingmore:
@@ -696,10 +696,11 @@ nxt44:
         Dim result As String
 
         orderIndex = 0
-        ' Interlocked.Increment raises orderIndex only while the value is at least 1024, and the
-        ' unit list stops at GB. Example: 1,572,864 bytes becomes 1536 KB, then 1.5 MB, printed as
-        ' "1.5 MB" by the "0.##" format.
-        Do While bytelength >= K AndAlso System.Threading.Interlocked.Increment(orderIndex) < orders.Length
+        ' orderIndex rises only while the value is at least 1024 and a larger unit is left: the
+        ' unit list stops at GB, so 1 TB is "1024 GB". Example: 1,572,864 bytes becomes 1536 KB,
+        ' then 1.5 MB, printed as "1.5 MB" by the "0.##" format.
+        Do While bytelength >= K AndAlso orderIndex < orders.Length - 1
+            orderIndex += 1
             bytelength /= K
         Loop
         result = String.Format("{0:0.##} {1}", bytelength, orders(orderIndex))
