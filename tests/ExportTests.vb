@@ -4,7 +4,11 @@ Public Class ExportTests
     Private Shared Function Export(f As Main) As String()
         Dim out = Path.Combine(NewFolder(), "list.csv")
         Answer(AddressOf f.Button3.PerformClick, SaveAs(out))
-        Return File.ReadAllText(out).Split({vbCrLf}, StringSplitOptions.None)
+        Return LinesOf(out)
+    End Function
+
+    Private Shared Function LinesOf(file As String) As String()
+        Return IO.File.ReadAllText(file).Split({vbCrLf}, StringSplitOptions.None)
     End Function
 
     ' The file rows of an export: the lines after the folder heading's blank line.
@@ -22,10 +26,9 @@ Public Class ExportTests
         File.WriteAllText(out, "an older export")
         RunOnUiThread(
             Sub()
-                Dim f = StartMain()
-                f.tBASE.Text = dir
+                Dim f = StartMain(dir)
                 Answer(AddressOf f.Button3.PerformClick, SaveAs(out), Click("OK"))
-                Dim lines = File.ReadAllText(out).Split({vbCrLf}, StringSplitOptions.None)
+                Dim lines = LinesOf(out)
                 Assert.Equal({"Base Directory: " & dir & "\", "", "Result, Filename, File Size, Extension, Last Modified, Created, ",
                               "", dir & "\", "2 total file(s)", ""}, lines.Take(7))
                 Dim expected = {"a.txt, 10 B, txt, " & File.GetLastWriteTime(small) & ", " & File.GetCreationTime(small) & ", ",
@@ -45,8 +48,7 @@ Public Class ExportTests
         MakeFile(dir, "b.txt", 20)
         RunOnUiThread(
             Sub()
-                Dim f = StartMain()
-                f.tBASE.Text = dir
+                Dim f = StartMain(dir)
                 f.OUTPUTFORMAT.SelectedIndex = 1
                 Dim lines = Export(f)
                 Assert.Equal("Text Files|*.txt", f.SaveFileDialog1.Filter)
@@ -61,8 +63,7 @@ Public Class ExportTests
         MakeFile(dir, "a.txt", 10)
         RunOnUiThread(
             Sub()
-                Dim f = StartMain()
-                f.tBASE.Text = dir
+                Dim f = StartMain(dir)
                 f.OPTIONS1.SelectedIndex = 1
                 Assert.Equal({"Base Directory: " & dir & "\", "", dir & "\", "1 total file(s)", ""}, Export(f))
                 f.OPTIONS1.SelectedIndex = 2
@@ -80,8 +81,7 @@ Public Class ExportTests
         MakeFile(dir, "b.bin", 1099511627776)
         RunOnUiThread(
             Sub()
-                Dim f = StartMain()
-                f.tBASE.Text = dir
+                Dim f = StartMain(dir)
                 f.chkRow.Checked = False
                 f.chkExtension.Checked = False
                 f.chkModified.Checked = False
@@ -112,8 +112,7 @@ Public Class ExportTests
         MakeFile(dir, ".report-hidden.txt", 2048)
         RunOnUiThread(
             Sub()
-                Dim f = StartMain()
-                f.tBASE.Text = dir
+                Dim f = StartMain(dir)
                 f.chkRow.Checked = False
                 Dim names = Function() Rows(Export(f)).Select(Function(r) r.Split(","c)(0)).OrderBy(Function(n) n).ToArray()
 
@@ -142,8 +141,7 @@ Public Class ExportTests
         MakeFile(Directory.CreateDirectory(Path.Combine(dir, "sub")).FullName, "b.txt", 10)
         RunOnUiThread(
             Sub()
-                Dim f = StartMain()
-                f.tBASE.Text = dir
+                Dim f = StartMain(dir)
                 f.chkOpen.Checked = False
                 f.DEPTH.SelectedIndex = 0
                 Dim out = Path.Combine(NewFolder(), "list.csv")
@@ -175,9 +173,8 @@ Public Class ExportTests
             Sub()
                 IS_TRIAL_VERSION = False
                 Try
-                    Dim f = StartMain()
+                    Dim f = StartMain(dir)
                     Assert.Equal("Include Subdirectories", f.DEPTH.Text)
-                    f.tBASE.Text = dir
                     Dim lines = Export(f).ToList()
                     Dim a = lines.IndexOf(Path.Combine(dir, "a") & "\")
                     Dim b = lines.IndexOf(Path.Combine(dir, "a", "b") & "\")
@@ -198,8 +195,7 @@ Public Class ExportTests
             Sub()
                 IS_TRIAL_VERSION = False
                 Try
-                    Dim f = StartMain()
-                    f.tBASE.Text = dir
+                    Dim f = StartMain(dir)
                     ' The click waits in the message queue until the export lets the window work.
                     AddHandler f.Button4.EnabledChanged,
                         Sub()
@@ -223,8 +219,7 @@ Public Class ExportTests
     Public Sub MissingBaseDirectoryIsReportedAndNothingIsWritten()
         RunOnUiThread(
             Sub()
-                Dim f = StartMain()
-                f.tBASE.Text = Path.Combine(NewFolder(), "missing")
+                Dim f = StartMain(Path.Combine(NewFolder(), "missing"))
                 Answer(AddressOf f.Button3.PerformClick, Click("OK"))
                 Assert.StartsWith("Base Directory not found!", Messages(0))
                 Assert.EndsWith(" - Ready to export.", CStr(f.RESULTS.Items(0)))

@@ -24,8 +24,7 @@ Public Class StartTests
         Dim dir = NewFolder()
         RunOnUiThread(
             Sub()
-                Dim f = StartMain()
-                f.tBASE.Text = dir
+                Dim f = StartMain(dir)
                 Answer(AddressOf f.Button7.PerformClick, Typed("budget"))
                 Answer(AddressOf f.Button10.PerformClick, Typed("draft"))
                 Answer(AddressOf f.Button3.PerformClick, SaveAs(Path.Combine(dir, "out.csv")))

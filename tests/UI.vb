@@ -41,10 +41,12 @@ Friend Module UI
         If failure IsNot Nothing Then Throw New Exception(failure.Message, failure)
     End Sub
 
-    ' The program's main form, shown as the program shows it (Main_Load runs).
-    Friend Function StartMain() As Main
+    ' The program's main form, shown as the program shows it (Main_Load runs), with the base
+    ' directory typed in when one is given.
+    Friend Function StartMain(Optional baseDir As String = Nothing) As Main
         Dim f = Export_Directory_Structure.My.MyProject.Forms.Main
         f.Show()
+        If baseDir IsNot Nothing Then f.tBASE.Text = baseDir
         Return f
     End Function
 
