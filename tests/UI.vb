@@ -4,8 +4,9 @@
 ' My.Forms.Main is a fresh start of the program, and dialogs are answered from a WinForms Timer.
 Friend Module UI
 
-    ' What stubs/xdg-open recorded: the addresses the program asked the desktop to open.
-    Friend ReadOnly OpenedLog As String = Path.Combine(Path.GetTempPath(), "eds-opened.txt")
+    ' What stubs/xdg-open recorded: the addresses the program asked the desktop to open. Each run
+    ' has a new file, so an opener still running from the test before writes elsewhere.
+    Friend OpenedLog As String
     ' The texts of the message boxes that came up, in order.
     Friend Messages As New List(Of String)
 
@@ -15,8 +16,8 @@ Friend Module UI
         If Not Environment.GetEnvironmentVariable("PATH").StartsWith(stubs) Then
             Environment.SetEnvironmentVariable("PATH", stubs & ":" & Environment.GetEnvironmentVariable("PATH"))
         End If
+        OpenedLog = Path.Combine(Path.GetTempPath(), "eds-opened-" & Guid.NewGuid().ToString("N") & ".txt")
         Environment.SetEnvironmentVariable("XDG_OPEN_LOG", OpenedLog)
-        File.Delete(OpenedLog)
         If Not keepLists Then
             File.Delete(Path.Combine(Application.StartupPath, "chkfile1.txt"))
             File.Delete(Path.Combine(Application.StartupPath, "chkfile2.txt"))
