@@ -275,10 +275,10 @@ Public Class Main
         Dim F As String, F_ONLY As String
         BASEDIR = ""
         BASEDIR = tBASE.Text
-        ' A trailing backslash is added and doubles are collapsed. Both "C:\data" and "C:\data\"
-        ' end up as "C:\data\".
+        ' A trailing backslash is added and doubles after the first character are collapsed. Both
+        ' "C:\data" and "C:\data\" end up as "C:\data\", and "\\server\share" keeps its leading "\\".
         BASEDIR = BASEDIR & "\"
-        BASEDIR = ReplaceAnyCase(BASEDIR, "\\", "\")
+        BASEDIR = Mid(BASEDIR, 1, 1) & ReplaceAnyCase(Mid(BASEDIR, 2), "\\", "\")
         If Directory.Exists(BASEDIR) = False Then
             MsgBox("Base Directory not found!" & vbCrLf & vbCrLf & BASEDIR, MsgBoxStyle.Critical, "Error")
             Exit Sub
@@ -363,7 +363,7 @@ Public Class Main
             MsgBox("Unable to overwrite file:" & vbCrLf & vbCrLf & F & vbCrLf & vbCrLf & "It might still be open.", MsgBoxStyle.Critical)
             Exit Sub
         End If
-        Call SaveTextToFile("Base Directory: " & BASEDIR & vbCrLf & vbCrLf, F, "", False, False)
+        Call SaveTextToFile(CsvField("Base Directory: " & BASEDIR, OUTPUTTYPE) & vbCrLf & vbCrLf, F, "", False, False)
         If INCLUDE_FOLDERS_ONLY = True Then
             ' Passing Nothing with an empty output type writes only the column titles. Neither the
             ' txt nor the csv branch runs, so dra is never read.
@@ -432,11 +432,11 @@ Public Class Main
                 ' Blank lines around the folder heading are only added when file rows follow it.
                 Call SaveTextToFile(vbCrLf, F, "", True, False)
             End If
-            Call SaveTextToFile(BASEDIR & vbCrLf, F, "", True, False)
+            Call SaveTextToFile(CsvField(BASEDIR, OUTPUTTYPE) & vbCrLf, F, "", True, False)
             If chkFileCounts.Checked = True Then
                 ' The count covers every file matching the mask, before the size, hidden and word
                 ' filters. It can be higher than the number of rows listed.
-                Call SaveTextToFile(FormatNumber(ff.Count, 0) & " total file(s)" & vbCrLf, F, "", True, False)
+                Call SaveTextToFile(CsvField(FormatNumber(ff.Count, 0) & " total file(s)", OUTPUTTYPE) & vbCrLf, F, "", True, False)
             End If
             If INCLUDE_FOLDERS_ONLY = True Then
                 Call SaveTextToFile(vbCrLf, F, "", True, False)
@@ -503,16 +503,18 @@ SCAN_SUBS:
             Call Say("Building: " & q)
             If q <> "" Then
                 q = q + "\"
-                q = ReplaceAnyCase(q, "\\", "\")
+                q = Mid(q, 1, 1) & ReplaceAnyCase(Mid(q, 2), "\\", "\")
                 dd = New DirectoryInfo(q)
+                ' Emptied first, so a folder that cannot be read lists no files of the folder before.
+                ff = {}
                 ff = dd.GetFiles(masks)
                 If INCLUDE_FILES_ONLY = True Then
                     If INCLUDE_FOLDERS_ONLY = True Then
                         Call SaveTextToFile(vbCrLf, F, "", True, False)
                     End If
-                    Call SaveTextToFile(q & vbCrLf, F, "", True, False)
+                    Call SaveTextToFile(CsvField(q, OUTPUTTYPE) & vbCrLf, F, "", True, False)
                     If chkFileCounts.Checked = True Then
-                        Call SaveTextToFile(FormatNumber(ff.Count, 0) & " total file(s)" & vbCrLf, F, "", True, False)
+                        Call SaveTextToFile(CsvField(FormatNumber(ff.Count, 0) & " total file(s)", OUTPUTTYPE) & vbCrLf, F, "", True, False)
                     End If
                     If INCLUDE_FOLDERS_ONLY = True Then
                         Call SaveTextToFile(vbCrLf, F, "", True, False)
@@ -615,16 +617,24 @@ nothingmore:
 
         If outputType = "csv" Then
             If chkRow.Checked = True Then result = result & ROW_NUMBER & ", "
-            result = result & dra.Name & ", "
+            result = CsvField(dra.Name, outputType, result) & ", "
             result = result & GetSize(dra)
-            If chkExtension.Checked = True Then result = result & GetFileExtension(dra.Name) & ", "
-            If chkFullPath.Checked = True Then result = result & dra.FullName & ", "
+            If chkExtension.Checked = True Then result = CsvField(GetFileExtension(dra.Name), outputType, result) & ", "
+            If chkFullPath.Checked = True Then result = CsvField(dra.FullName, outputType, result) & ", "
             If chkModified.Checked = True Then result = result & dra.LastWriteTime & ", "
             If chkCreated.Checked = True Then result = result & dra.CreationTime & ", "
         End If
 
         result = result & vbCrLf
         BuildEntry = result
+    End Function
+
+    ' In a CSV export, a field holding a comma or a quote is put in quotes, with its quotes
+    ' doubled, so that it stays one column. Added to a row, the quote follows the comma with no
+    ' space between, as CSV readers need.
+    Function CsvField(field As String, outputType As String, Optional row As String = "") As String
+        If outputType <> "csv" Or (InStr(field, ",") = 0 And InStr(field, """") = 0) Then Return row & field
+        Return RTrim(row) & """" & Replace(field, """", """""") & """"
     End Function
 
     Public Function getAllFolders(directory As String) As String()

@@ -38,6 +38,15 @@ Public Class ExportTests
                 Assert.Equal(expected, found.Select(Function(r) r.Substring(3)).OrderBy(Function(r) r))
                 Assert.EndsWith(" - Export complete!", CStr(f.RESULTS.Items(0)))
                 Assert.Equal({outDir & "/"}, Opened(1))
+
+                ' A comma in a folder or file name is quoted, so each row keeps the title's columns.
+                Dim odd = Directory.CreateDirectory(Path.Combine(NewFolder(), "x,y")).FullName
+                Dim name = MakeFile(odd, "c,d.txt", 10)
+                f.tBASE.Text = odd
+                f.chkFullPath.Checked = True
+                lines = Export(f)
+                Assert.Equal({"""Base Directory: " & odd & "\""", """" & odd & "\"""}, {lines(0), lines(4)})
+                Assert.StartsWith("1,""c,d.txt"", 10 B, txt,""" & name & """, ", Rows(lines)(0))
             End Sub)
     End Sub
 
@@ -169,6 +178,10 @@ Public Class ExportTests
     <Fact>
     Public Sub FullVersionListsEverySubfolderParentsFirst()
         Dim dir = Tree()
+        MakeFile(dir, "zero.txt", 10)
+        ' A folder the program cannot read: under MONO_IOMAP the backslash in its name is taken
+        ' as a separator. Its heading gets no rows of another folder.
+        Process.Start("mkdir", "'" & dir & "/d\e'").WaitForExit()
         RunOnUiThread(
             Sub()
                 IS_TRIAL_VERSION = False
@@ -180,7 +193,7 @@ Public Class ExportTests
                     Dim b = lines.IndexOf(Path.Combine(dir, "a", "b") & "\")
                     Assert.InRange(a, 8, b - 1)
                     Assert.Contains(Path.Combine(dir, "c") & "\", lines)
-                    Assert.Equal({"one.txt", "three.txt", "two.txt"}, lines.Where(Function(l) l.Contains(".txt, ")).Select(Function(l) l.Split(","c)(1).Trim()).OrderBy(Function(n) n))
+                    Assert.Equal({"one.txt", "three.txt", "two.txt", "zero.txt"}, lines.Where(Function(l) l.Contains(".txt, ")).Select(Function(l) l.Split(","c)(1).Trim()).OrderBy(Function(n) n))
                     Assert.DoesNotContain(lines, Function(l) l.Contains("gone.txt") Or l.Contains("RECYCLE"))
                 Finally
                     IS_TRIAL_VERSION = True
@@ -216,13 +229,17 @@ Public Class ExportTests
     End Sub
 
     <Fact>
-    Public Sub MissingBaseDirectoryIsReportedAndNothingIsWritten()
+    Public Sub MissingBaseDirectoryIsReportedAndANetworkPathIsKept()
         RunOnUiThread(
             Sub()
                 Dim f = StartMain(Path.Combine(NewFolder(), "missing"))
                 Answer(AddressOf f.Button3.PerformClick, Click("OK"))
                 Assert.StartsWith("Base Directory not found!", Messages(0))
                 Assert.EndsWith(" - Ready to export.", CStr(f.RESULTS.Items(0)))
+
+                ' A network path keeps its leading \\ (here \\tmp\x stands for //tmp/x, which is /tmp/x).
+                f.tBASE.Text = "\" & NewFolder().Replace("/", "\")
+                Assert.Equal("Base Directory: " & f.tBASE.Text & "\", Export(f)(0))
             End Sub)
     End Sub
 
