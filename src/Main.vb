@@ -303,13 +303,13 @@ Public Class Main
             End If
         End If
 
-        Dim INCLUDE_FOLDERS_ONLY As Boolean = True
-        Dim INCLUDE_FILES_ONLY As Boolean = True
+        Dim INCLUDE_FILES As Boolean = True
+        Dim INCLUDE_FOLDERS As Boolean = True
         If InStr(I(OPTIONS1.Text), "folders only") > 0 Then
-            INCLUDE_FOLDERS_ONLY = False
+            INCLUDE_FILES = False
         End If
         If InStr(I(OPTIONS1.Text), "files only") > 0 Then
-            INCLUDE_FILES_ONLY = False
+            INCLUDE_FOLDERS = False
         End If
 
         SIZEMODE = "auto"
@@ -364,7 +364,7 @@ Public Class Main
             Exit Sub
         End If
         Call SaveTextToFile(CsvField("Base Directory: " & BASEDIR, OUTPUTTYPE) & vbCrLf & vbCrLf, F, "", False, False)
-        If INCLUDE_FOLDERS_ONLY = True Then
+        If INCLUDE_FILES = True Then
             ' Passing Nothing with an empty output type writes only the column titles. Neither the
             ' txt nor the csv branch runs, so dra is never read.
             Call SaveTextToFile(BuildEntry(Nothing, "", True), F, "", True, False)
@@ -425,10 +425,10 @@ Public Class Main
 
         dd = New DirectoryInfo(BASEDIR)
         ff = dd.GetFiles(masks)
-        ' INCLUDE_FILES_ONLY stays True unless "Include Files Only" is chosen. While True, each
+        ' INCLUDE_FOLDERS stays True unless "Include Files Only" is chosen. While True, each
         ' folder gets its path and count lines.
-        If INCLUDE_FILES_ONLY = True Then
-            If INCLUDE_FOLDERS_ONLY = True Then
+        If INCLUDE_FOLDERS = True Then
+            If INCLUDE_FILES = True Then
                 ' Blank lines around the folder heading are only added when file rows follow it.
                 Call SaveTextToFile(vbCrLf, F, "", True, False)
             End If
@@ -438,13 +438,13 @@ Public Class Main
                 ' filters. It can be higher than the number of rows listed.
                 Call SaveTextToFile(CsvField(FormatNumber(ff.Count, 0) & " total file(s)", OUTPUTTYPE) & vbCrLf, F, "", True, False)
             End If
-            If INCLUDE_FOLDERS_ONLY = True Then
+            If INCLUDE_FILES = True Then
                 Call SaveTextToFile(vbCrLf, F, "", True, False)
             End If
         End If
-        ' INCLUDE_FOLDERS_ONLY is False only when "Include Folders Only" is chosen. In that case
+        ' INCLUDE_FILES is False only when "Include Folders Only" is chosen. In that case
         ' file rows are skipped and only folder lines are written.
-        If INCLUDE_FOLDERS_ONLY = False Then GoTo SCAN_SUBS
+        If INCLUDE_FILES = False Then GoTo SCAN_SUBS
         For Each dra In ff
             '(1) check file size range
             If dra.Length > MAX Then GoTo nxt44
@@ -508,19 +508,19 @@ SCAN_SUBS:
                 ' Emptied first, so a folder that cannot be read lists no files of the folder before.
                 ff = {}
                 ff = dd.GetFiles(masks)
-                If INCLUDE_FILES_ONLY = True Then
-                    If INCLUDE_FOLDERS_ONLY = True Then
+                If INCLUDE_FOLDERS = True Then
+                    If INCLUDE_FILES = True Then
                         Call SaveTextToFile(vbCrLf, F, "", True, False)
                     End If
                     Call SaveTextToFile(CsvField(q, OUTPUTTYPE) & vbCrLf, F, "", True, False)
                     If chkFileCounts.Checked = True Then
                         Call SaveTextToFile(CsvField(FormatNumber(ff.Count, 0) & " total file(s)", OUTPUTTYPE) & vbCrLf, F, "", True, False)
                     End If
-                    If INCLUDE_FOLDERS_ONLY = True Then
+                    If INCLUDE_FILES = True Then
                         Call SaveTextToFile(vbCrLf, F, "", True, False)
                     End If
                 End If
-                If INCLUDE_FOLDERS_ONLY = False Then GoTo nxt11
+                If INCLUDE_FILES = False Then GoTo nxt11
                 For Each dra In ff
                     '(1) check file size range
                     If dra.Length > MAX Then GoTo nxt22
