@@ -53,7 +53,7 @@ Public Class Main
         Call OPEN_ORDERING_URL()
     End Sub
 
-    Private Sub Button1_Click(sender As System.Object, e As System.EventArgs) Handles ORDERBUTTON.Click
+    Private Sub ORDERBUTTON_Click(sender As System.Object, e As System.EventArgs) Handles ORDERBUTTON.Click
         Call OPEN_ORDERING_URL()
     End Sub
 
@@ -130,7 +130,7 @@ Public Class Main
     End Sub
 
 
-    Private Sub Button1_Click_2(sender As System.Object, e As System.EventArgs) Handles Button1.Click
+    Private Sub Button1_Click(sender As System.Object, e As System.EventArgs) Handles Button1.Click
         Call DeleteSelected2()
     End Sub
 
