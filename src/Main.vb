@@ -2,8 +2,8 @@ Imports System.IO
 
 Public Class Main
     Public TOTAL_RESULTS As Integer = 0
-    Public chkFile1 As String = Application.StartupPath & "\chkfile1.txt"
-    Public chkFile2 As String = Application.StartupPath & "\chkfile2.txt"
+    Public requiredWordsFile As String = Application.StartupPath & "\chkfile1.txt"
+    Public ignoredWordsFile As String = Application.StartupPath & "\chkfile2.txt"
     Public ROW_NUMBER As Integer = 0
     Public SIZEMODE As String = "kb"
     Public IS_CANCELED As Boolean = False
@@ -45,8 +45,8 @@ Public Class Main
         Call Say("Ready to export.")
 
         tBASE.Text = RegLoad("basedir", "C:\my files\")
-        LoadReplacements1()
-        LoadReplacements2()
+        LoadRequiredWords()
+        LoadIgnoredWords()
     End Sub
 
     Private Sub lblURL_Click(sender As System.Object, e As System.EventArgs) Handles lblURL.Click
@@ -115,7 +115,7 @@ Public Class Main
         s = Trim(FILTER)
         If s = "" Then Return
         R.Items.Add(s)
-        Call SaveReplacements1()
+        Call SaveRequiredWords()
     End Sub
 
     Private Sub Button10_Click(sender As System.Object, e As System.EventArgs) Handles Button10.Click
@@ -126,19 +126,19 @@ Public Class Main
         s = Trim(FILTER)
         If s = "" Then Return
         R2.Items.Add(s)
-        Call SaveReplacements2()
+        Call SaveIgnoredWords()
     End Sub
 
 
     Private Sub Button1_Click(sender As System.Object, e As System.EventArgs) Handles Button1.Click
-        Call DeleteSelected2()
+        Call DeleteSelectedRequiredWord()
     End Sub
 
     Private Sub Button9_Click(sender As System.Object, e As System.EventArgs) Handles Button9.Click
-        Call DeleteSelected3()
+        Call DeleteSelectedIgnoredWord()
     End Sub
 
-    Sub DeleteSelected2()
+    Sub DeleteSelectedRequiredWord()
         On Error Resume Next
         Dim s As String
         s = Trim(Get_Part(R.Text, "<>", 1))
@@ -147,10 +147,10 @@ Public Class Main
             R.Items.RemoveAt(R.SelectedIndex)
         End If
 
-        Call SaveReplacements1()
+        Call SaveRequiredWords()
     End Sub
 
-    Sub DeleteSelected3()
+    Sub DeleteSelectedIgnoredWord()
         On Error Resume Next
         Dim s As String
         s = Trim(Get_Part(R2.Text, "<>", 1))
@@ -159,10 +159,10 @@ Public Class Main
             R2.Items.RemoveAt(R2.SelectedIndex)
         End If
 
-        Call SaveReplacements2()
+        Call SaveIgnoredWords()
     End Sub
 
-    Sub SaveReplacements1()
+    Sub SaveRequiredWords()
         On Error Resume Next
         Dim i As Integer, s As String
         s = ""
@@ -173,17 +173,17 @@ Public Class Main
                 s = s & R.Items(i).ToString + "<<<###>>>"
             Next i
         End If
-        SaveTextToFile(s, chkFile1, "", False, False)
+        SaveTextToFile(s, requiredWordsFile, "", False, False)
     End Sub
 
-    Sub LoadReplacements1()
+    Sub LoadRequiredWords()
         On Error Resume Next
         Dim fi As String
         Dim filecontents As String
         Dim array1() As String
         Dim reccount As Integer
         Dim crrec As String
-        fi = chkFile1
+        fi = requiredWordsFile
         If File.Exists(fi) = False Then Exit Sub
         filecontents = GetFileContents(fi, "")
         crrec = ""
@@ -197,7 +197,7 @@ Public Class Main
         Next
     End Sub
 
-    Sub SaveReplacements2()
+    Sub SaveIgnoredWords()
         On Error Resume Next
         Dim i As Integer, s As String
         s = ""
@@ -206,17 +206,17 @@ Public Class Main
                 s = s & R2.Items(i).ToString + "<<<###>>>"
             Next i
         End If
-        SaveTextToFile(s, chkFile2, "", False, False)
+        SaveTextToFile(s, ignoredWordsFile, "", False, False)
     End Sub
 
-    Sub LoadReplacements2()
+    Sub LoadIgnoredWords()
         On Error Resume Next
         Dim fi As String
         Dim filecontents As String
         Dim array1() As String
         Dim reccount As Integer
         Dim crrec As String
-        fi = chkFile2
+        fi = ignoredWordsFile
         If File.Exists(fi) = False Then Exit Sub
         filecontents = GetFileContents(fi, "")
         crrec = ""
@@ -257,13 +257,13 @@ Public Class Main
 
     Private Sub R_KeyDown(sender As Object, e As System.Windows.Forms.KeyEventArgs) Handles R.KeyDown
         If e.KeyCode = Keys.Delete Then
-            Call DeleteSelected2()
+            Call DeleteSelectedRequiredWord()
         End If
     End Sub
 
     Private Sub R2_KeyDown(sender As Object, e As System.Windows.Forms.KeyEventArgs) Handles R2.KeyDown
         If e.KeyCode = Keys.Delete Then
-            Call DeleteSelected3()
+            Call DeleteSelectedIgnoredWord()
         End If
     End Sub
 

@@ -22,21 +22,21 @@ Public Class ControlsTests
                 Answer(AddressOf f.Button7.PerformClick, Typed("   "))
                 Answer(AddressOf f.Button10.PerformClick, Typed("draft"))
                 Assert.Equal({"budget", "2026"}, f.R.Items.Cast(Of String)())
-                Assert.Equal("budget<<<###>>>2026<<<###>>>", File.ReadAllText(f.chkFile1))
-                Assert.Equal("draft<<<###>>>", File.ReadAllText(f.chkFile2))
+                Assert.Equal("budget<<<###>>>2026<<<###>>>", File.ReadAllText(f.requiredWordsFile))
+                Assert.Equal("draft<<<###>>>", File.ReadAllText(f.ignoredWordsFile))
 
                 f.R.SelectedIndex = 0
                 Answer(AddressOf f.Button1.PerformClick, Click("No"))
                 Assert.Equal(2, f.R.Items.Count)
                 Answer(AddressOf f.Button1.PerformClick, Click("Yes"))
                 Assert.Equal({"2026"}, f.R.Items.Cast(Of String)())
-                Assert.Equal("2026<<<###>>>", File.ReadAllText(f.chkFile1))
+                Assert.Equal("2026<<<###>>>", File.ReadAllText(f.requiredWordsFile))
                 Assert.EndsWith(vbCrLf & "budget", Messages(0))
 
                 f.R2.SelectedIndex = 0
                 Answer(AddressOf f.Button9.PerformClick, Click("Yes"))
                 Assert.Equal(0, f.R2.Items.Count)
-                Assert.Equal("", File.ReadAllText(f.chkFile2))
+                Assert.Equal("", File.ReadAllText(f.ignoredWordsFile))
             End Sub)
     End Sub
 
