@@ -109,10 +109,8 @@ Public Class Main
 
     Private Sub Button7_Click(sender As System.Object, e As System.EventArgs) Handles Button7.Click
         On Error Resume Next
-        Dim s, FILTER As String
-        FILTER = Trim(InputBox("Only add files and folders that contain:"))
-
-        s = Trim(FILTER)
+        Dim s As String
+        s = Trim(InputBox("Only add files and folders that contain:"))
         If s = "" Then Return
         R.Items.Add(s)
         Call SaveRequiredWords()
@@ -120,10 +118,8 @@ Public Class Main
 
     Private Sub Button10_Click(sender As System.Object, e As System.EventArgs) Handles Button10.Click
         On Error Resume Next
-        Dim s, FILTER As String
-        FILTER = Trim(InputBox("Ignore files and folders that contain:"))
-
-        s = Trim(FILTER)
+        Dim s As String
+        s = Trim(InputBox("Ignore files and folders that contain:"))
         If s = "" Then Return
         R2.Items.Add(s)
         Call SaveIgnoredWords()
@@ -272,7 +268,7 @@ Public Class Main
         IS_CANCELED = False
         Dim BASEDIR As String, dd As DirectoryInfo, ff() As FileInfo, dra As FileInfo
         dra = Nothing
-        Dim F As String, F_ONLY As String
+        Dim F As String
         BASEDIR = ""
         BASEDIR = tBASE.Text
         ' A trailing backslash is added and doubles after the first character are collapsed. Both
@@ -352,7 +348,6 @@ Public Class Main
         End If
 
         F = SaveFileDialog1.FileName
-        F_ONLY = Filename_Only(F)
         Dim entry As String = ""
 
         ' Later writes all pass True. Any existing file is removed first, and the export stops if
@@ -417,8 +412,6 @@ Public Class Main
         ' With "All", a max of 0, or text that Val reads as 0 (such as the designer default
         ' "Any"), the upper bound stays at 1E18 bytes, which means no limit.
         If MAX = 0 Then MAX = 1000000000000000000
-        Dim ee As DirectoryInfo = New DirectoryInfo(Application.StartupPath)
-        Dim bb = ee.GetFiles(masks)
 
         '(1) match masks 
         '(2) convert to bytes
