@@ -284,7 +284,7 @@ Public Class Main
         Dim INCLUDESUBS As Boolean = True
         ' DEPTH, OPTIONS1, SHOWSIZE and OUTPUTFORMAT are read by matching substrings of the item
         ' text added in Main_Load. Renaming those items changes how exports behave.
-        If InStr(I(DEPTH.Text), " only") > 0 Then
+        If InStr(LCase(DEPTH.Text), " only") > 0 Then
             INCLUDESUBS = False
         End If
         If INCLUDESUBS = True Then
@@ -301,28 +301,28 @@ Public Class Main
 
         Dim INCLUDE_FILES As Boolean = True
         Dim INCLUDE_FOLDERS As Boolean = True
-        If InStr(I(OPTIONS1.Text), "folders only") > 0 Then
+        If InStr(LCase(OPTIONS1.Text), "folders only") > 0 Then
             INCLUDE_FILES = False
         End If
-        If InStr(I(OPTIONS1.Text), "files only") > 0 Then
+        If InStr(LCase(OPTIONS1.Text), "files only") > 0 Then
             INCLUDE_FOLDERS = False
         End If
 
         SIZEMODE = "auto"
-        If InStr(I(SHOWSIZE.Text), " bytes") <> 0 Then SIZEMODE = "bytes"
-        If InStr(I(SHOWSIZE.Text), " kb") <> 0 Then SIZEMODE = "kb"
-        If InStr(I(SHOWSIZE.Text), " mb") <> 0 Then SIZEMODE = "mb"
-        If InStr(I(SHOWSIZE.Text), " gb") <> 0 Then SIZEMODE = "gb"
+        If InStr(LCase(SHOWSIZE.Text), " bytes") <> 0 Then SIZEMODE = "bytes"
+        If InStr(LCase(SHOWSIZE.Text), " kb") <> 0 Then SIZEMODE = "kb"
+        If InStr(LCase(SHOWSIZE.Text), " mb") <> 0 Then SIZEMODE = "mb"
+        If InStr(LCase(SHOWSIZE.Text), " gb") <> 0 Then SIZEMODE = "gb"
         ' Later tests override earlier ones. "Do Not Include File Sizes" gives "0", which also
         ' drops the File Size title, and "(Auto)" matches nothing so it stays "auto".
-        If InStr(I(SHOWSIZE.Text), "not ") <> 0 Then SIZEMODE = "0"
+        If InStr(LCase(SHOWSIZE.Text), "not ") <> 0 Then SIZEMODE = "0"
 
         Dim OUTPUTTYPE As String
         OUTPUTTYPE = "csv"
-        If InStr(I(OUTPUTFORMAT.Text), ".csv") <> 0 Then OUTPUTTYPE = "csv"
-        If InStr(I(OUTPUTFORMAT.Text), ".txt") <> 0 Then OUTPUTTYPE = "txt"
-        If InStr(I(OUTPUTFORMAT.Text), ".xml") <> 0 Then OUTPUTTYPE = "xml"
-        If InStr(I(OUTPUTFORMAT.Text), ".html") <> 0 Then OUTPUTTYPE = "html"
+        If InStr(LCase(OUTPUTFORMAT.Text), ".csv") <> 0 Then OUTPUTTYPE = "csv"
+        If InStr(LCase(OUTPUTFORMAT.Text), ".txt") <> 0 Then OUTPUTTYPE = "txt"
+        If InStr(LCase(OUTPUTFORMAT.Text), ".xml") <> 0 Then OUTPUTTYPE = "xml"
+        If InStr(LCase(OUTPUTFORMAT.Text), ".html") <> 0 Then OUTPUTTYPE = "html"
 
         Select Case OUTPUTTYPE
             Case "csv"
@@ -405,7 +405,7 @@ Public Class Main
         MAX = 1000000000000000000
         ' Limits are typed in KB and compared in bytes. For example, 5 becomes 5120.
         MIN = Val(SIZEMIN.Text) * 1024
-        If I(SIZEMAX.Text) = "all" Then
+        If LCase(SIZEMAX.Text) = "all" Then
         Else
             MAX = Val(SIZEMAX.Text) * 1024
         End If
@@ -492,7 +492,7 @@ SCAN_SUBS:
         For jj As Integer = 0 To UBound(dirs)
             q = Trim(dirs(jj))
             ' This skips folders whose path contains "recycle.bin".
-            If InStr(I(q), "recycle.bin") > 0 Then GoTo nxt11
+            If InStr(LCase(q), "recycle.bin") > 0 Then GoTo nxt11
             Call Say("Building: " & q)
             If q <> "" Then
                 q = q + "\"
@@ -575,7 +575,7 @@ nothingmore:
     Function BuildEntry(dra As FileInfo, outputType As String, titlesOnly As Boolean) As String
         Dim result As String
         result = ""
-        outputType = I(outputType)
+        outputType = LCase(outputType)
         ROW_NUMBER = ROW_NUMBER + 1
 
 
@@ -640,7 +640,7 @@ nothingmore:
         Dim dd As String
         For Each d In dir.GetDirectories
             ' A skipped folder is not recursed into, so nothing below it is listed either.
-            If InStr(I(d.FullName), "recycle.bin") > 0 Then GoTo nxt44
+            If InStr(LCase(d.FullName), "recycle.bin") > 0 Then GoTo nxt44
             Application.DoEvents()
             ' Each folder is added before its own subfolders, so the export lists parents ahead of
             ' their children.

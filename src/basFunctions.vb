@@ -1,10 +1,5 @@
 Module basFunctions
 
-    ' Lower-cased text, for the case-blind substring tests on list and option texts.
-    Public Function I(s As String) As String
-        I = LCase(s)
-    End Function
-
     Public Function ReplaceAnyCase(text As String, find As String, replacement As String) As String
         If text = "" Then Return ""
         ReplaceAnyCase = Replace(text, find, replacement, 1, -1, CompareMethod.Text)
